@@ -22,8 +22,8 @@ Public Class CompustarProtocol
 
         SET_SITE_LONG = 128 '       Set longitude using the same format as Get_A
         SET_SITE_LAT = 129 '        Set latitude using the same format as Get_A1
-        SET_TIME = 130 '            N/A no longer needed since we updated the firmware
-        SET_DATE = 131 '            N/A no longer needed since we updated the firmware
+        SET_TIME = 130 '            Set the time, in the layout of GET_DATETIME's first 3 bytes
+        SET_DATE = 131 '            Set the date, in the layout of GET_DATETIME's last 3 bytes
         SHOW_RADEC = 132 '          make RA and DEC show down (swap for the 3rd line)
         SLEW_COORD = 133 '          slew to the given coordinate
         SYNC_COORD = 134 '          synchronise pointing to the supplied coord
@@ -141,7 +141,7 @@ Public Class CompustarProtocol
     Private Shared gVersionString As String
     Private Shared gVersion As Integer
     Private Shared gNexttDateUpdate As Date
-    Private gDateDifference As TimeSpan
+    Private Shared gDateDifference As TimeSpan
     Private Shared gCachedLatitude As Double
     Private Shared gCachedLongitude As Double
     Private Shared gCachedIsTracking As Boolean
@@ -160,7 +160,7 @@ Public Class CompustarProtocol
     Private Shared AscomSerial As Utilities.Serial
 
     'MTU/Manual Move (handset)
-    Private Shared WithEvents gMMTimer As Timers.Timer
+    Private Shared WithEvents gMMTimer As New Timers.Timer(200)
 
     Private Const bitMMSouth As Integer = 1
     Private Const bitMMEast As Integer = 2
@@ -170,10 +170,10 @@ Public Class CompustarProtocol
     Private Shared gMMBits As Byte 'to keep track of pressed keys
     Private Shared gMMZeroCounts As Integer
 
-    Private Shared gCachedNumRA As sCachedData
-    Private Shared gCachedNumDec As sCachedData
-    Private Shared gCachedNumStatus As sCachedData
-    Private Shared gCachedNumStatus2 As sCachedData
+    Private Shared gCachedNumRA As New sCachedData
+    Private Shared gCachedNumDec As New sCachedData
+    Private Shared gCachedNumStatus As New sCachedData
+    Private Shared gCachedNumStatus2 As New sCachedData
 
     '========
     'Properties
@@ -258,8 +258,8 @@ Public Class CompustarProtocol
                 Catch ex As Exception
                 End Try
 
-                gConnected = False
             End If
+            gConnected = False
 
         End SyncLock
     End Sub
@@ -274,6 +274,7 @@ Public Class CompustarProtocol
                 ' Converting to Integer rounds to whole arc minutes. Example: 45.51 gives 2731.
                 Dim WL As Integer = value * 60
                 iSendNumber(eCommands.SET_SITE_LAT, WL, eNumber.Signed16, TIMEOUT_M, eCommands.SET_SITE_LAT.ToString)
+                gCachedLatitude = WL / 60
             End SyncLock
         End Set
     End Property
@@ -296,6 +297,7 @@ Public Class CompustarProtocol
                 End If
                 WL = value * 60
                 iSendNumber(eCommands.SET_SITE_LONG, WL, eNumber.Unsigned16, TIMEOUT_M, eCommands.SET_SITE_LONG.ToString)
+                gCachedLongitude = IIf(WL > 10800, 360 - WL / 60, -WL / 60)
             End SyncLock
         End Set
     End Property
@@ -445,7 +447,7 @@ Public Class CompustarProtocol
     End Property
 
     '-------------
-    ReadOnly Property UTCDate() As Date
+    Property UTCDate() As Date
         Get
 
             ' Between mount queries, the time is the PC UTC clock plus the last measured offset.
@@ -472,6 +474,14 @@ Public Class CompustarProtocol
                 Return DT
             End If
         End Get
+        Set(ByVal value As Date)
+            SyncLock SerializationSem
+                ' SET_TIME and SET_DATE take the layout of GET_DATETIME's reply.
+                iSendNumber(eCommands.SET_TIME, value.TimeOfDay.TotalMilliseconds \ 100, eNumber.Unsigned24, TIMEOUT_S, eCommands.SET_TIME.ToString)
+                iSendCommand(eCommands.SET_DATE, New Byte() {value.Year - 1900, value.Month, value.Day}, 0, TIMEOUT_S, eCommands.SET_DATE.ToString)
+                gNexttDateUpdate = Now 'the next read asks the mount again
+            End SyncLock
+        End Set
     End Property
 
     Public Sub Unpark() 'as well
@@ -644,6 +654,24 @@ Public Class CompustarProtocol
                 iUpdateMM()
             End SyncLock
         End If
+    End Sub
+
+    Public Sub PulseGuide(ByVal Direction As GuideDirections, ByVal Duration As Integer)
+        Dim C As eCommands
+        Select Case Direction
+            Case GuideDirections.guideEast
+                C = eCommands.PULSE_GUIDE_E
+            Case GuideDirections.guideWest
+                C = eCommands.PULSE_GUIDE_W
+            Case GuideDirections.guideNorth
+                C = eCommands.PULSE_GUIDE_N
+            Case Else
+                C = eCommands.PULSE_GUIDE_S
+        End Select
+        ' The duration is sent in ms as an unsigned 16-bit number; the mount times the pulse.
+        SyncLock SerializationSem
+            iSendNumber(C, Duration, eNumber.Unsigned16, TIMEOUT_S, C.ToString)
+        End SyncLock
     End Sub
 
     Public Sub ForceDomeAlign()

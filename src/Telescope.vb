@@ -303,6 +303,12 @@ Public Class Telescope
 #End Region
 
 #Region "ITelescope Implementation"
+  Public Sub AbortSlew() Implements ITelescopeV3.AbortSlew
+    CheckConnected("AbortSlew")
+    TL.LogMessage("AbortSlew", "Stopping every motion")
+    Compustar.Abort()
+  End Sub
+
   Public ReadOnly Property AlignmentMode() As AlignmentModes Implements ITelescopeV3.AlignmentMode
     Get
       TL.LogMessage("AlignmentMode Get", AlignmentModes.algPolar.ToString())
