@@ -331,6 +331,7 @@ Public Class CompustarProtocol
         SyncLock SerializationSem
             ' A single byte without the 39 header. The echo result is not checked.
             iSendByte(0)
+            iEndCache()
         End SyncLock
     End Sub
 
@@ -838,6 +839,9 @@ Public Class CompustarProtocol
         Catch ex As Exception
         End Try
 
+        ' A command other than the four cached reads may change the mount: the next read asks it again.
+        If Not {eCommands.GET_RA, eCommands.GET_DEC, eCommands.GET_STATUS, eCommands.GET_STATUS2}.Contains(Command) Then iEndCache()
+
         ' Every command starts with header byte 39, then the command code, then the parameters.
         ' Each byte must come back as an echo before the next is sent.
         If Not iSendByte(39) Then Throw New DriverException(DriverExceptionMsgCommError)
@@ -851,6 +855,13 @@ Public Class CompustarProtocol
 
         Return iGetResponse(ResponseLength, TimeoutMs, OpDesc)
     End Function
+
+    Private Shared Sub iEndCache()
+        gCachedNumRA.DT = Date.MinValue
+        gCachedNumDec.DT = Date.MinValue
+        gCachedNumStatus.DT = Date.MinValue
+        gCachedNumStatus2.DT = Date.MinValue
+    End Sub
 
     Private Function iGetNumber(ByVal Command As eCommands, ByVal NumberType As eNumber, ByVal TimeoutMs As Integer, ByVal OpDesc As String) As Integer
         Dim Cache As sCachedData = Nothing
@@ -867,8 +878,8 @@ Public Class CompustarProtocol
                 Cache = gCachedNumStatus2
         End Select
         If Cache IsNot Nothing Then
-            ' Within CacheLife ms the last value is returned without serial traffic. A CacheLife
-            ' of 0 or less never hits the cache.
+            ' Within CacheLife ms of the last read, and with no other command since, the last value
+            ' is returned without serial traffic. A CacheLife of 0 or less never hits the cache.
             If CType(Now - Cache.DT, TimeSpan).TotalMilliseconds < CacheLife Then Return (Cache.Value)
         End If
 

@@ -72,6 +72,7 @@ Partial Class TelescopeControlPanel
         '
         Me.ClientSize = New System.Drawing.Size(190, 227)
         Me.Controls.AddRange(New System.Windows.Forms.Control() {Me.btnNorth, Me.btnSouth, Me.btnEast, Me.btnWest, Me.btnSet, Me.btnSlew, Me.btnDomeAlign})
+        Me.ControlBox = False 'only TCPClose closes the panel
         Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedToolWindow
         Me.Text = "Compustar"
         Me.TopMost = True

@@ -6,6 +6,7 @@
 Public Class TelescopeControlPanel
 
     Private Protocol As CompustarProtocol
+    Private bClosing As Boolean 'True once TCPClose is called
 
     ''' <summary>
     ''' Called on the panel's thread before Application.Run shows it.
@@ -20,7 +21,13 @@ Public Class TelescopeControlPanel
     End Sub
 
     Public Sub TCPClose()
+        bClosing = True
         Close()
+    End Sub
+
+    Private Sub TelescopeControlPanel_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
+        ' Telescope keeps the panel until a disconnect: the user cannot close it.
+        e.Cancel = e.CloseReason = CloseReason.UserClosing AndAlso Not bClosing
     End Sub
 
     Private Sub Direction_MouseDown(sender As Object, e As MouseEventArgs) Handles btnNorth.MouseDown, btnSouth.MouseDown, btnEast.MouseDown, btnWest.MouseDown

@@ -132,6 +132,7 @@ Public Class ConnectionTests
     <Fact>
     Sub FirmwareUpTo180RefusesTheNewerCommands()
         StartMount("1.80")
+        Setting("ShowPanel", True)
         Dim T As ITelescopeV3 = Connected()
         Dim P As New CompustarProtocol()
         Assert.Equal(180, P.Version)
@@ -141,6 +142,8 @@ Public Class ConnectionTests
         Assert.Throws(Of PropertyNotImplementedException)(Function() P.Speed)
         Assert.Throws(Of PropertyNotImplementedException)(Function() P(CompustarProtocol.eOptions.Option8, 1))
         Assert.Throws(Of PropertyNotImplementedException)(Sub() P.ManualMove(CompustarProtocol.eDirection.North, True))
+        ' No panel was opened, so the setup dialog has none to close.
+        Assert.True(Tasks.Task.Run(Sub() Dialog(T, Sub(F) F.Cancel_Button.PerformClick())).Wait(10000))
     End Sub
 
     <Fact>

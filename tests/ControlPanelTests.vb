@@ -41,7 +41,12 @@ Public Class ControlPanelTests
         Dialog(T, Sub(F) F.OK_Button.PerformClick())
         WaitUntil(Function() OpenForm(Of TelescopeControlPanel)() IsNot Nothing AndAlso OpenForm(Of TelescopeControlPanel)() IsNot Panel)
 
+        ' The user cannot close the panel; the disconnect does.
+        Panel = OpenForm(Of TelescopeControlPanel)()
+        Panel.Invoke(Sub() Panel.Close())
+        Assert.True(Panel.Visible)
         T.Connected = False
+        Assert.False(T.Connected)
         WaitUntil(Function() OpenForm(Of TelescopeControlPanel)() Is Nothing)
     End Sub
 End Class

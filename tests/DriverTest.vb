@@ -89,7 +89,7 @@ Public MustInherit Class DriverTest
                                        F = OpenForm(Of SetupDialogForm)()
                                    End While
                                    F.Invoke(Sub() Answer(F))
-                               End Sub)
+                               End Sub) With {.IsBackground = True}
         User.Start()
         T.SetupDialog()
         User.Join()

@@ -24,13 +24,21 @@ Public Class MotionTests
     End Sub
 
     <Fact>
-    Sub PositionReadsAreCachedForTheCacheLife()
+    Sub ReadsAreCachedForTheCacheLifeUntilACommandChangesTheMount()
+        Setting("CacheLife", 1000)
         Dim T As ITelescopeV3 = Connected()
+        Dim Target As Double = Hours(T.SiderealTime + 1)
+        Assert.False(T.Slewing)
+        T.SlewToCoordinates(Target, 30)
+        Assert.Equal(Target, T.RightAscension, 4)
+        T.SlewToCoordinatesAsync(Target, 35)
+        Assert.True(T.Slewing)
+        T.AbortSlew()
+        Assert.False(T.Slewing)
+        ' With tracking off the sky turns past the mount, yet reads in a row come from the cache.
+        T.Tracking = False
         Dim RA As Double = T.RightAscension
-        Assert.False(T.AtPark)
-        Setting("CacheLife", 60000)
-        Connected() 'a client whose settings ask for a long cache life
-        T.SyncToCoordinates(Hours(RA + 6), 0)
+        Thread.Sleep(500)
         Assert.Equal(RA, T.RightAscension)
     End Sub
 
