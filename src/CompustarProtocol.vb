@@ -676,7 +676,9 @@ Public Class CompustarProtocol
     End Sub
 
     Public Sub ForceDomeAlign()
-        iSendCommand(eCommands.DOME_ALIGN, Nothing, 0, TIMEOUT_M, eCommands.DOME_ALIGN)
+        SyncLock SerializationSem
+            iSendCommand(eCommands.DOME_ALIGN, Nothing, 0, TIMEOUT_M, eCommands.DOME_ALIGN)
+        End SyncLock
     End Sub
 
     '=====================
@@ -815,7 +817,7 @@ Public Class CompustarProtocol
     ''' </summary>
     Private Shared Function iSendByte(ByVal B As Byte) As Boolean
         Try
-            AscomSerial.ReceiveTimeout = 100
+            AscomSerial.ReceiveTimeoutMs = 100
             AscomSerial.Transmit(Chr(B))
         Catch ex As Exception
             Return False
@@ -823,7 +825,7 @@ Public Class CompustarProtocol
 
         Dim C As Byte
         Try
-            AscomSerial.ReceiveTimeout = 100
+            AscomSerial.ReceiveTimeoutMs = 100
             C = AscomSerial.ReceiveByte
         Catch ex As Exception
             Return False

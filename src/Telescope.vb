@@ -146,9 +146,8 @@ Public Class Telescope
                 F.IsConnected = bConnected
                 F.lblversion.Text = DriverInfo 'Set Version message
                 ' TCP is cleared after closing so that iShowTCP below, which only starts a panel
-                ' when TCP is Nothing, creates a fresh one. Connected opens no panel at version
-                ' 180 or lower, so there is none to close then.
-                If ShowTelescopePanel And bConnected And Compustar.Version > 180 Then
+                ' when TCP is Nothing, creates a fresh one. Only a panel that was started is closed.
+                If ShowTelescopePanel And Not TCP Is Nothing And bConnected And Compustar.Version > 180 Then
                     'Telescope panel May be visible->close it
                     iCloseTCP()
                     TCP = Nothing

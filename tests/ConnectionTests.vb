@@ -48,6 +48,15 @@ Public Class ConnectionTests
         Assert.Contains("command 140 200", MountOutput.ToString()) 'the new guide speed
         Assert.Equal(2, Sent(130)) 'the mount's clock, at connect and again after the dialog
         Assert.Equal(200 * GuideRateUnit, T.GuideRateDeclination, 9)
+
+        ' The panel option, turned on since the connect and read by a new driver: no panel to close,
+        ' one opens after the dialog and the disconnect closes it.
+        Setting("ShowPanel", True)
+        NewDriver()
+        Assert.True(Tasks.Task.Run(Sub() Dialog(T, Sub(F) F.Cancel_Button.PerformClick())).Wait(10000))
+        WaitUntil(Function() OpenForm(Of TelescopeControlPanel)() IsNot Nothing)
+        T.Connected = False
+        WaitUntil(Function() OpenForm(Of TelescopeControlPanel)() Is Nothing)
     End Sub
 
     <Fact>
@@ -85,12 +94,26 @@ Public Class ConnectionTests
     End Sub
 
     <Fact>
-    Sub AWrongPortFailsWithADriverException()
+    Sub AWrongPortOrALostEchoFailsWithADriverException()
         Setting("COM Port", "localhost:1")
         Dim T As ITelescopeV3 = NewDriver()
         Dim E As DriverException = Assert.Throws(Of DriverException)(Sub() T.Connected = True)
         Assert.Contains("cannot be opened", E.Message)
         Assert.False(T.Connected)
+
+        ' A line that greets and then echoes nothing: the first command fails at once.
+        Dim Silent As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        Silent.Start()
+        Setting("COM Port", "localhost:" & CType(Silent.LocalEndpoint, Net.IPEndPoint).Port)
+        Tasks.Task.Run(Sub()
+                           Dim Line As Net.Sockets.Socket = Silent.AcceptSocket()
+                           Thread.Sleep(500) 'as the controller, after the driver has cleared its buffers
+                           Line.Send(Text.Encoding.ASCII.GetBytes("PC2.10"))
+                       End Sub)
+        Dim Clock As Stopwatch = Stopwatch.StartNew()
+        Assert.Throws(Of DriverException)(Sub() NewDriver().Connected = True)
+        Assert.InRange(Clock.ElapsedMilliseconds, 0, 2000)
+        Silent.Stop()
     End Sub
 
     <Fact>

@@ -36,6 +36,17 @@ Public Class ControlPanelTests
         Assert.Equal(CompustarProtocol.eSpeed.Slew, New CompustarProtocol().Speed)
         Panel.Invoke(Sub() Panel.btnDomeAlign.PerformClick())
         Assert.Equal(1, Sent(161))
+        ' Clicked while this thread reads the position, each exchange keeps the line to itself.
+        Dim Aligns As Tasks.Task = Tasks.Task.Run(Sub()
+                                                      For I As Integer = 1 To 50
+                                                          Panel.Invoke(Sub() Panel.btnDomeAlign.PerformClick())
+                                                      Next
+                                                  End Sub)
+        While Not Aligns.IsCompleted
+            Assert.Equal(Dec, T.Declination)
+        End While
+        Aligns.Wait()
+        Assert.Equal(51, Sent(161))
 
         ' The setup dialog closes the panel while it is open and shows it again after.
         Dialog(T, Sub(F) F.OK_Button.PerformClick())

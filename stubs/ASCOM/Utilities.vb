@@ -22,16 +22,6 @@ Namespace Utilities
         Public Property DTREnable As Boolean
         Public Property ReceiveTimeoutMs As Integer = 5000
 
-        ''' <summary>In milliseconds, as ReceiveTimeoutMs.</summary>
-        Public Property ReceiveTimeout As Integer
-            Get
-                Return ReceiveTimeoutMs
-            End Get
-            Set(value As Integer)
-                ReceiveTimeoutMs = value
-            End Set
-        End Property
-
         Public Property Connected As Boolean
             Get
                 Return client IsNot Nothing AndAlso client.Connected
