@@ -15,6 +15,10 @@ Public MustInherit Class DriverTest
 
     Shared Sub New()
         Environment.SetEnvironmentVariable("ASCOM_DIR", IO.Path.Combine(IO.Path.GetTempPath(), "compustar-tests-" & Guid.NewGuid().ToString()))
+        ' Opens Windows Forms' display here, before any test starts threads: under Mono, opening it
+        ' first on the panel's thread while the mount's threads run now and then fails.
+        Using Opened As New Form()
+        End Using
     End Sub
 
     Protected Sub New()

@@ -30,7 +30,7 @@ Public Class MotionTests
         Dim Target As Double = Hours(T.SiderealTime + 1)
         Assert.False(T.Slewing)
         T.SlewToCoordinates(Target, 30)
-        Assert.Equal(Target, T.RightAscension, 4)
+        Assert.Equal(Target, T.RightAscension, 0.0001)
         T.SlewToCoordinatesAsync(Target, 35)
         Assert.True(T.Slewing)
         T.AbortSlew()
@@ -48,7 +48,7 @@ Public Class MotionTests
         Dim Target As Double = Hours(T.SiderealTime + 1)
         T.SlewToCoordinates(Target, 30)
         Assert.False(T.Slewing)
-        Assert.Equal(Target, T.RightAscension, 4)
+        Assert.Equal(Target, T.RightAscension, 0.0001)
         Assert.Equal(30.0, T.Declination, 3)
         Assert.Equal(Target, T.TargetRightAscension)
     End Sub
