@@ -147,7 +147,7 @@ Public Class Telescope
                 F.lblversion.Text = DriverInfo 'Set Version message
                 ' TCP is cleared after closing so that iShowTCP below, which only starts a panel
                 ' when TCP is Nothing, creates a fresh one. Only a panel that was started is closed.
-                If ShowTelescopePanel And Not TCP Is Nothing And bConnected And Compustar.Version > 180 Then
+                If ShowTelescopePanel And Not TCP Is Nothing And bConnected Then
                     'Telescope panel May be visible->close it
                     iCloseTCP()
                     TCP = Nothing
