@@ -140,7 +140,7 @@ Public Class CompustarProtocol
 
     Private Shared gVersionString As String
     Private Shared gVersion As Integer
-    Private Shared gNexttDateUpdate As Date
+    Private Shared gNextDateUpdate As Date
     Private Shared gDateDifference As TimeSpan
     Private Shared gCachedLatitude As Double
     Private Shared gCachedLongitude As Double
@@ -453,7 +453,7 @@ Public Class CompustarProtocol
 
             ' Between mount queries, the time is the PC UTC clock plus the last measured offset.
             ' The mount is asked at most once every 30 minutes.
-            If Now < gNexttDateUpdate Then Return DateTime.UtcNow + gDateDifference
+            If Now < gNextDateUpdate Then Return DateTime.UtcNow + gDateDifference
 
             Dim A() As Byte
             Dim T As DateTime
@@ -470,7 +470,7 @@ Public Class CompustarProtocol
                 ' Bytes 3 to 5 are the year offset from 1900, the month and the day.
                 Dim DT As DateTime = New Date(1900 + A(3), A(4), A(5), TS.Hours, TS.Minutes, TS.Seconds, TS.Milliseconds)
                 gDateDifference = DT - T
-                gNexttDateUpdate = Now + New TimeSpan(0, 30, 0) 'ASCOM recommends NOT to overcall GET_DATETIME
+                gNextDateUpdate = Now + New TimeSpan(0, 30, 0) 'ASCOM recommends NOT to overcall GET_DATETIME
 
                 Return DT
             End If
@@ -480,7 +480,7 @@ Public Class CompustarProtocol
                 ' SET_TIME and SET_DATE take the layout of GET_DATETIME's reply.
                 iSendNumber(eCommands.SET_TIME, value.TimeOfDay.TotalMilliseconds \ 100, eNumber.Unsigned24, TIMEOUT_S, eCommands.SET_TIME.ToString)
                 iSendCommand(eCommands.SET_DATE, New Byte() {value.Year - 1900, value.Month, value.Day}, 0, TIMEOUT_S, eCommands.SET_DATE.ToString)
-                gNexttDateUpdate = Now 'the next read asks the mount again
+                gNextDateUpdate = Now 'the next read asks the mount again
             End SyncLock
         End Set
     End Property
@@ -761,7 +761,7 @@ Public Class CompustarProtocol
             gCachedIsTracking = True
 
             ' A date in the past forces the first UTCDate read to query the mount.
-            gNexttDateUpdate = CDate("01/01/00")
+            gNextDateUpdate = CDate("01/01/00")
 
             'MTU
             gMMBits = 0

@@ -1053,9 +1053,9 @@ Public Class Telescope
 
     Private Sub TCPCreationThread(Parameters As Object) 'Telescope Control Panel creation thread
         Dim drv As CompustarProtocol = Parameters(0)
-        Dim ef As Boolean = Parameters(1)
+        Dim DomeOptions As Boolean = Parameters(1)
         TCP = New TelescopeControlPanel
-        TCP.TCPShowThread(drv, ef)
+        TCP.TCPShowThread(drv, DomeOptions)
         Application.Run(TCP)
     End Sub
 
