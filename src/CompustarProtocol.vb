@@ -582,7 +582,7 @@ Public Class CompustarProtocol
                 Throw New PropertyNotImplementedException("Speed", True)
             Else
                 SyncLock SerializationSem
-                    Dim B() As Byte = iSendCommand(eCommands.SET_SPEED, New Byte() {value}, 1, TIMEOUT_S, eCommands.SET_SPEED.ToString)
+                    iSendCommand(eCommands.SET_SPEED, New Byte() {value}, 1, TIMEOUT_S, eCommands.SET_SPEED.ToString)
                 End SyncLock
             End If
         End Set
@@ -690,8 +690,7 @@ Public Class CompustarProtocol
         Return ((B And FlagMask) <> 0)
     End Function
 
-    Private Sub iConnect(ByVal ComPort As String, ByVal pShowErrorsOnConnect As Boolean)
-        Dim ShowErrorsOnConnect As Boolean = pShowErrorsOnConnect
+    Private Sub iConnect(ByVal ComPort As String, ByVal ShowErrorsOnConnect As Boolean)
         AscomSerial = New Utilities.Serial()
         AscomSerial.Speed = BAUD_RATE
         AscomSerial.PortName = ComPort
@@ -781,7 +780,6 @@ Public Class CompustarProtocol
 
     Private Shared Function iGetResponse(ByVal ResponseLength As Integer, ByVal TimeoutMs As Integer, ByVal OpDesc As String) As Byte()
 
-        Dim i As Integer = 0
         Dim B() As Byte
         Try
             AscomSerial.ReceiveTimeoutMs = TimeoutMs
@@ -799,14 +797,10 @@ Public Class CompustarProtocol
         ' reported by the controller.
         Select Case P
             Case Preambolo
-                Return B.Skip(2).ToArray
+                Return B.Skip(Preambolo.Length).ToArray
             Case "PE" 'compustar error
                 Throw New DriverException(DriverExceptionMsgCompustarError)
             Case Else 'shouldn't happen
-                Dim S As String = ""
-                For i = 0 To B.Length - 1
-                    S += B(i).ToString("X2") & " "
-                Next
                 Throw New DriverException(DriverExceptionMsgCommError)
         End Select
     End Function
@@ -882,7 +876,7 @@ Public Class CompustarProtocol
         If Cache IsNot Nothing Then
             ' Within CacheLife ms of the last read, and with no other command since, the last value
             ' is returned without serial traffic. A CacheLife of 0 or less never hits the cache.
-            If CType(Now - Cache.DT, TimeSpan).TotalMilliseconds < CacheLife Then Return (Cache.Value)
+            If (Now - Cache.DT).TotalMilliseconds < CacheLife Then Return (Cache.Value)
         End If
 
         ' The byte count requested is the absolute value of the number type.
