@@ -836,7 +836,7 @@ Public Class CompustarProtocol
         End Try
 
         ' A command other than the four cached reads may change the mount: the next read asks it again.
-        If Not {eCommands.GET_RA, eCommands.GET_DEC, eCommands.GET_STATUS, eCommands.GET_STATUS2}.Contains(Command) Then iEndCache()
+        If iCacheOf(Command) Is Nothing Then iEndCache()
 
         ' Every command starts with header byte 39, then the command code, then the parameters.
         ' Each byte must come back as an echo before the next is sent.
@@ -859,7 +859,7 @@ Public Class CompustarProtocol
         gCachedNumStatus2.DT = Date.MinValue
     End Sub
 
-    Private Function iGetNumber(ByVal Command As eCommands, ByVal NumberType As eNumber, ByVal TimeoutMs As Integer, ByVal OpDesc As String) As Integer
+    Private Shared Function iCacheOf(ByVal Command As eCommands) As sCachedData
         Dim Cache As sCachedData = Nothing
         ' Only these four reads can be served from a cache entry. Every other command always goes
         ' to the mount.
@@ -873,6 +873,11 @@ Public Class CompustarProtocol
             Case eCommands.GET_STATUS2
                 Cache = gCachedNumStatus2
         End Select
+        Return Cache
+    End Function
+
+    Private Function iGetNumber(ByVal Command As eCommands, ByVal NumberType As eNumber, ByVal TimeoutMs As Integer, ByVal OpDesc As String) As Integer
+        Dim Cache As sCachedData = iCacheOf(Command)
         If Cache IsNot Nothing Then
             ' Within CacheLife ms of the last read, and with no other command since, the last value
             ' is returned without serial traffic. A CacheLife of 0 or less never hits the cache.
